@@ -2,7 +2,8 @@
 # Builds the site and the SQL Server stand-in (stubs/SqlServer), then serves the site on
 # 127.0.0.1: the stand-in loads src/App_Data/schema.sql and then each data script given here.
 # Usage: ./start.sh [data.sql ...]    Ports: SITE_PORT (8080), FASTCGI_PORT (9000); the database
-# port is the one in src/Web.config (14330).
+# port is the one in src/Web.config (14330). DB_FILE names the stand-in's SQLite file (a new one
+# in a temporary folder by default); it is made anew on each start.
 set -euo pipefail
 root=$(cd "$(dirname "$0")" && pwd)
 site_port=${SITE_PORT:-8080}
@@ -16,9 +17,10 @@ dotnet build "$root/stubs/SqlServer/SqlServer.vbproj" -c Release -nologo -v q -o
 
 work=$(mktemp -d)
 trap 'kill $(jobs -p) 2>/dev/null; rm -rf "$work"' EXIT
-dotnet "$root/stubs/SqlServer/bin/out/SqlServer.dll" "$work/register.db" "$db_port" "${scripts[@]}" &
+db_file=${DB_FILE:-$work/register.db}
+rm -f "$db_file"
+dotnet "$root/stubs/SqlServer/bin/out/SqlServer.dll" "$db_file" "$db_port" "${scripts[@]}" &
 
-export MONO_IOMAP=all
 fastcgi-mono-server4 /applications=/:"$root/src" /socket=tcp:127.0.0.1:"$fastcgi_port" &
 
 mkdir -p "$work/nginx"
