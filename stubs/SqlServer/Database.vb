@@ -54,27 +54,20 @@ Public Class Database
                 command.CommandText = Translate(sql, parameters)
                 If parameters IsNot Nothing Then
                     For Each p In parameters
-                        If command.CommandText.IndexOf(p.Key, StringComparison.OrdinalIgnoreCase) >= 0 Then command.Parameters.AddWithValue(p.Key, ToSqlite(p.Value))
+                        command.Parameters.AddWithValue(p.Key, ToSqlite(p.Value))
                     Next
                 End If
                 Using reader = command.ExecuteReader()
                     Do
                         Dim result As New StatementResult
                         If reader.FieldCount > 0 Then
-                            Dim declared(reader.FieldCount - 1) As String
                             While reader.Read()
                                 Dim row(reader.FieldCount - 1) As Object
                                 reader.GetValues(row)
-                                If result.Rows.Count = 0 Then
-                                    For i = 0 To reader.FieldCount - 1
-                                        declared(i) = reader.GetDataTypeName(i)
-                                    Next
-                                End If
                                 result.Rows.Add(row)
                             End While
                             For i = 0 To reader.FieldCount - 1
-                                If declared(i) Is Nothing Then declared(i) = DeclaredType(reader, i)
-                                result.Columns.Add(ColumnFor(reader.GetName(i), declared(i), result.Rows, i))
+                                result.Columns.Add(ColumnFor(reader.GetName(i), reader.GetDataTypeName(i), result.Rows, i))
                             Next
                             result.RowCount = result.Rows.Count
                         Else
@@ -86,14 +79,6 @@ Public Class Database
             End Using
         End SyncLock
         Return results
-    End Function
-
-    Private Shared Function DeclaredType(reader As SqliteDataReader, i As Integer) As String
-        Try
-            Return reader.GetDataTypeName(i)
-        Catch ex As InvalidOperationException
-            Return ""
-        End Try
     End Function
 
     ''' <summary>
@@ -110,7 +95,7 @@ Public Class Database
             column.Kind = "bit"
         ElseIf d.StartsWith("varbinary") Then
             column.Kind = "varbinary"
-        ElseIf m.Success AndAlso d = d.ToLowerInvariant() Then
+        ElseIf m.Success Then
             column.Kind = "decimal"
             If m.Groups(3).Success Then column.Precision = CByte(m.Groups(3).Value)
             If m.Groups(5).Success Then column.Scale = CByte(m.Groups(5).Value)
