@@ -22,8 +22,8 @@ Public Class Site
         info.Environment("FASTCGI_PORT") = "19000"
         info.Environment("DB_FILE") = DatabaseFile
         server = Process.Start(info)
-        AddHandler server.OutputDataReceived, Sub(s, e) SyncLockAppend(e.Data)
-        AddHandler server.ErrorDataReceived, Sub(s, e) SyncLockAppend(e.Data)
+        AddHandler server.OutputDataReceived, Sub(s, e) Append(e.Data)
+        AddHandler server.ErrorDataReceived, Sub(s, e) Append(e.Data)
         server.BeginOutputReadLine()
         server.BeginErrorReadLine()
         Using client As New HttpClient()
@@ -40,7 +40,7 @@ Public Class Site
         Throw New InvalidOperationException("The site did not start:" & vbLf & output.ToString())
     End Sub
 
-    Private Sub SyncLockAppend(line As String)
+    Private Sub Append(line As String)
         SyncLock output
             output.AppendLine(line)
         End SyncLock
