@@ -90,13 +90,15 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub StatusFilterSelectsTheRecords()
+    Public Sub StatusFilterSelectsTheRecordsAndIsKeptForTheNextLoad()
         Dim browser = SignedIn("admin", "123")
         browser.Choose("DropDownList3", "Не исполненные")
         Assert.Equal({6, 5, 4, 3, 2, 1}, browser.RecordIds())
         browser.Choose("DropDownList3", "На контроле")
         Assert.Equal({7, 1}, browser.RecordIds())
         browser.Choose("DropDownList3", "Исполненные")
+        Assert.Equal({12, 11, 10, 9, 8, 7}, browser.RecordIds())
+        browser.Get("Default.aspx")
         Assert.Equal({12, 11, 10, 9, 8, 7}, browser.RecordIds())
         browser.Choose("DropDownList3", "Все")
         Assert.Equal(10, browser.RecordIds().Count)
