@@ -218,40 +218,38 @@ Public Class Database
 
     ' ---- SQL Server's rules for the functions and operators that SQLite lacks ----
 
-    ''' <summary>LIKE with %, _, [abc], [a-c] and [^abc], case-insensitive.</summary>
+    ''' <summary>LIKE with %, _, [abc], [a-c] and [^abc], case-insensitive (called under the connection's lock).</summary>
     Private Function LikeRegex(pattern As String) As Regex
-        SyncLock likeCache
-            Dim found As Regex = Nothing
-            If likeCache.TryGetValue(pattern, found) Then Return found
-            Dim sb As New StringBuilder("^")
-            Dim i = 0
-            While i < pattern.Length
-                Dim c = pattern(i)
-                If c = "%"c Then
-                    sb.Append(".*")
-                ElseIf c = "_"c Then
-                    sb.Append(".")
-                ElseIf c = "["c AndAlso pattern.IndexOf("]"c, i + 1) > i Then
-                    Dim close = pattern.IndexOf("]"c, i + 1)
-                    Dim body = pattern.Substring(i + 1, close - i - 1)
-                    Dim negate = body.StartsWith("^")
-                    If negate Then body = body.Substring(1)
-                    sb.Append("[").Append(If(negate, "^", ""))
-                    For Each ch In body
-                        sb.Append(If(ch = "-"c, "-", Regex.Escape(ch.ToString()).Replace("]", "\]")))
-                    Next
-                    sb.Append("]")
-                    i = close
-                Else
-                    sb.Append(Regex.Escape(c.ToString()))
-                End If
-                i += 1
-            End While
-            sb.Append("$")
-            found = New Regex(sb.ToString(), RegexOptions.IgnoreCase Or RegexOptions.CultureInvariant Or RegexOptions.Singleline)
-            likeCache(pattern) = found
-            Return found
-        End SyncLock
+        Dim found As Regex = Nothing
+        If likeCache.TryGetValue(pattern, found) Then Return found
+        Dim sb As New StringBuilder("^")
+        Dim i = 0
+        While i < pattern.Length
+            Dim c = pattern(i)
+            If c = "%"c Then
+                sb.Append(".*")
+            ElseIf c = "_"c Then
+                sb.Append(".")
+            ElseIf c = "["c AndAlso pattern.IndexOf("]"c, i + 1) > i Then
+                Dim close = pattern.IndexOf("]"c, i + 1)
+                Dim body = pattern.Substring(i + 1, close - i - 1)
+                Dim negate = body.StartsWith("^")
+                If negate Then body = body.Substring(1)
+                sb.Append("[").Append(If(negate, "^", ""))
+                For Each ch In body
+                    sb.Append(If(ch = "-"c, "-", Regex.Escape(ch.ToString()).Replace("]", "\]")))
+                Next
+                sb.Append("]")
+                i = close
+            Else
+                sb.Append(Regex.Escape(c.ToString()))
+            End If
+            i += 1
+        End While
+        sb.Append("$")
+        found = New Regex(sb.ToString(), RegexOptions.IgnoreCase Or RegexOptions.CultureInvariant Or RegexOptions.Singleline)
+        likeCache(pattern) = found
+        Return found
     End Function
 
     Private Shared Function IsNumericText(value As Object) As Boolean
