@@ -1546,8 +1546,8 @@ Partial Public Class _Default
 
             End If
 
-            ' An empty category selection clears nini and reloads the plain page.
-            If DropDownList1.SelectedValue = "" Then
+            ' An empty category selection clears nini and reloads the plain page once.
+            If DropDownList1.SelectedValue = "" And Session("nini") <> 0 Then
                 Session("nini") = 0
                 Response.Redirect("Default.aspx")
             End If

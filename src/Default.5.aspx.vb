@@ -55,7 +55,7 @@ Partial Public Class _Default
                con)
                 ' The SQL type of the parameter is inferred by AddWithValue from the .NET type of
                 ' the session value.
-                cmd.Parameters.AddWithValue("@nono", Session("nfnfp"))
+                cmd.Parameters.AddWithValue("@nono", If(Session("nfnfp"), 0))
                 reader = cmd.ExecuteReader()
                 t2 = ""
                 If reader.HasRows Then
@@ -94,7 +94,7 @@ Partial Public Class _Default
                             ' (11 chars) the last dot is at 8, so the next line keeps 11 - 8 = 3
                             ' chars, "pdf". With no dot, Right keeps the whole trimmed name.
                             result = InStrRev(Trim(t2), ".", -1, CompareMethod.Binary)
-                            ' Trim applies only here; the header below gets t2 exactly as read.
+                            ' Trim applies only here; the header below gets t2 untrimmed.
                             ext = Right(Trim(t2), (Len(Trim(t2)) - result))
 
                             ' Drops any page output buffered so far, so the body holds only the
@@ -107,7 +107,7 @@ Partial Public Class _Default
                             ' makes the browser save the file rather than display it, whatever its
                             ' extension.
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t2)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t2))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             ' GetSqlBinary reads the whole value into one array. The NULL check
@@ -135,7 +135,7 @@ Partial Public Class _Default
        " where" &
                " nono = @nono;",
                con)
-                cmd.Parameters.AddWithValue("@nono", Session("nfnfp"))
+                cmd.Parameters.AddWithValue("@nono", If(Session("nfnfp"), 0))
                 reader = cmd.ExecuteReader()
 
                 If reader.HasRows Then
@@ -156,7 +156,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t2)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t2))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(CType(reader.GetSqlBinary(0), Byte()))
@@ -217,7 +217,7 @@ Partial Public Class _Default
        " where" &
                " nono = @nono;",
                con)
-                cmd.Parameters.AddWithValue("@nono", Session("nfnfp"))
+                cmd.Parameters.AddWithValue("@nono", If(Session("nfnfp"), 0))
                 reader = cmd.ExecuteReader()
                 t2 = ""
                 If reader.HasRows Then
@@ -256,7 +256,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t2)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t2))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(CType(reader.GetSqlBinary(0), Byte()))
@@ -279,7 +279,7 @@ Partial Public Class _Default
        " where" &
                " nono = @nono;",
                con)
-                cmd.Parameters.AddWithValue("@nono", Session("nfnfp"))
+                cmd.Parameters.AddWithValue("@nono", If(Session("nfnfp"), 0))
                 reader = cmd.ExecuteReader()
 
                 If reader.HasRows Then
@@ -299,7 +299,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t2)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t2))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(CType(reader.GetSqlBinary(0), Byte()))
@@ -356,7 +356,7 @@ Partial Public Class _Default
        " where" &
                " dopn = @dopn;",
                con)
-                cmd.Parameters.AddWithValue("@dopn", Session("nfnfg"))
+                cmd.Parameters.AddWithValue("@dopn", If(Session("nfnfg"), 0))
                 reader = cmd.ExecuteReader()
                 t2 = ""
                 If reader.HasRows Then
@@ -394,7 +394,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t2)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t2))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(CType(reader.GetSqlBinary(0), Byte()))
@@ -417,7 +417,7 @@ Partial Public Class _Default
        " where" &
                " dopn = @dopn;",
                con)
-                cmd.Parameters.AddWithValue("@dopn", Session("nfnfg"))
+                cmd.Parameters.AddWithValue("@dopn", If(Session("nfnfg"), 0))
                 reader = cmd.ExecuteReader()
 
                 If reader.HasRows Then
@@ -437,7 +437,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t2)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t2))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(CType(reader.GetSqlBinary(0), Byte()))
@@ -492,7 +492,7 @@ Partial Public Class _Default
        " where" &
                " dopn = @dopn;",
                con)
-                cmd.Parameters.AddWithValue("@dopn", Session("nfnfg"))
+                cmd.Parameters.AddWithValue("@dopn", If(Session("nfnfg"), 0))
                 reader = cmd.ExecuteReader()
                 t2 = ""
                 If reader.HasRows Then
@@ -529,7 +529,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t2)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t2))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(CType(reader.GetSqlBinary(0), Byte()))
@@ -553,7 +553,7 @@ Partial Public Class _Default
        " where" &
                " dopn = @dopn;",
                con)
-                cmd.Parameters.AddWithValue("@dopn", Session("nfnfg"))
+                cmd.Parameters.AddWithValue("@dopn", If(Session("nfnfg"), 0))
                 reader = cmd.ExecuteReader()
 
                 If reader.HasRows Then
@@ -572,7 +572,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t2)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t2))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(CType(reader.GetSqlBinary(0), Byte()))
@@ -628,7 +628,7 @@ Partial Public Class _Default
        " where" &
                " dopn = @dopn;",
                con)
-                cmd.Parameters.AddWithValue("@dopn", Session("nfnfg"))
+                cmd.Parameters.AddWithValue("@dopn", If(Session("nfnfg"), 0))
                 reader = cmd.ExecuteReader()
                 t2 = ""
                 If reader.HasRows Then
@@ -665,7 +665,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t2)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t2))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(CType(reader.GetSqlBinary(0), Byte()))
@@ -688,7 +688,7 @@ Partial Public Class _Default
        " where" &
                " dopn = @dopn;",
                con)
-                cmd.Parameters.AddWithValue("@dopn", Session("nfnfg"))
+                cmd.Parameters.AddWithValue("@dopn", If(Session("nfnfg"), 0))
                 reader = cmd.ExecuteReader()
 
                 If reader.HasRows Then
@@ -707,7 +707,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t2)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t2))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(CType(reader.GetSqlBinary(0), Byte()))
@@ -766,7 +766,7 @@ Partial Public Class _Default
        " where" &
                " nom = @nom;",
                con)
-                cmd.Parameters.AddWithValue("@nom", Session("nini"))
+                cmd.Parameters.AddWithValue("@nom", If(Session("nini"), 0))
                 reader = cmd.ExecuteReader()
                 t2 = ""
                 If reader.HasRows Then
@@ -803,7 +803,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t2)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t2))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(CType(reader.GetSqlBinary(0), Byte()))
@@ -826,7 +826,7 @@ Partial Public Class _Default
        " where" &
                " nom = @nom;",
                con)
-                cmd.Parameters.AddWithValue("@nom", Session("nini"))
+                cmd.Parameters.AddWithValue("@nom", If(Session("nini"), 0))
                 reader = cmd.ExecuteReader()
                 Dim t3 As String
                 t3 = ""
@@ -847,7 +847,7 @@ Partial Public Class _Default
        " where" &
                " nom = @nom;",
                con)
-                cmd.Parameters.AddWithValue("@nom", Session("nini"))
+                cmd.Parameters.AddWithValue("@nom", If(Session("nini"), 0))
                 reader = cmd.ExecuteReader()
                 If reader.HasRows Then
                     While reader.Read()
@@ -865,7 +865,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t3)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t3))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(CType(reader.GetSqlBinary(0), Byte()))
@@ -925,7 +925,7 @@ Partial Public Class _Default
        " where" &
                " nomis = @nomis;",
                con)
-                cmd.Parameters.AddWithValue("@nomis", Session("nini"))
+                cmd.Parameters.AddWithValue("@nomis", If(Session("nini"), 0))
                 reader = cmd.ExecuteReader()
                 t2 = ""
                 If reader.HasRows Then
@@ -962,7 +962,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t2)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t2))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(CType(reader.GetSqlBinary(0), Byte()))
@@ -985,7 +985,7 @@ Partial Public Class _Default
        " where" &
                " nomis = @nomis;",
                con)
-                cmd.Parameters.AddWithValue("@nomis", Session("nini"))
+                cmd.Parameters.AddWithValue("@nomis", If(Session("nini"), 0))
                 reader = cmd.ExecuteReader()
                 Dim t3 As String
                 t3 = ""
@@ -1007,7 +1007,7 @@ Partial Public Class _Default
        " where" &
                " nomis = @nomis;",
                con)
-                cmd.Parameters.AddWithValue("@nomis", Session("nini"))
+                cmd.Parameters.AddWithValue("@nomis", If(Session("nini"), 0))
                 reader = cmd.ExecuteReader()
                 If reader.HasRows Then
                     While reader.Read()
@@ -1024,7 +1024,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & t3)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(t3))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(CType(reader.GetSqlBinary(0), Byte()))

@@ -46,7 +46,7 @@ Partial Class _Default
 
                 ' The file name comes from vnu.foto2. Every row is read, so the last match is
                 ' used.
-                command = New SqlCommand("SELECT foto2 FROM vnu where nomis = " & Str(Session("nini")) & ";", connection)
+                command = New SqlCommand("SELECT foto2 FROM vnu where nomis = " & Str(If(Session("nini"), 0)) & ";", connection)
                 Dim readre As SqlDataReader
 
                 readre = command.ExecuteReader()
@@ -93,7 +93,7 @@ Partial Class _Default
                             ' only the file bytes reach the client.
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & nom)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(nom))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(reader.GetSqlBinary(0))
@@ -111,7 +111,7 @@ Partial Class _Default
 
             Else
 
-                command = New SqlCommand("SELECT foto2 FROM vnu where nomis = " & Str(Session("nini")) & ";", connection)
+                command = New SqlCommand("SELECT foto2 FROM vnu where nomis = " & Str(If(Session("nini"), 0)) & ";", connection)
 
                 Dim reader3 As SqlDataReader
 
@@ -130,7 +130,7 @@ Partial Class _Default
 
                 ' In this branch the bytes come from filevnu for the same nomis, but the download
                 ' name is still the vnu.foto2 value read above.
-                command = New SqlCommand("SELECT foto0 FROM filevnu where nomis = " & Str(Session("nini")) & ";", connection)
+                command = New SqlCommand("SELECT foto0 FROM filevnu where nomis = " & Str(If(Session("nini"), 0)) & ";", connection)
 
                 reader = command.ExecuteReader()
 
@@ -150,7 +150,7 @@ Partial Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & nom)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(nom))
                             Response.Charset = ""
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
                             Response.BinaryWrite(reader.GetSqlBinary(0))

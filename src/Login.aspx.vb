@@ -47,7 +47,7 @@ Partial Public Class Account_Login
 
         Using connection = New SqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim command1 As New SqlCommand("SELECT text, psw, webo FROM login9 where text = @text;", connection)
-            command1.Parameters.AddWithValue("@text", text1)
+            command1.Parameters.AddWithValue("@text", post1)
             connection.Open()
             Dim reader As SqlDataReader = command1.ExecuteReader()
             If reader.HasRows Then
@@ -55,9 +55,9 @@ Partial Public Class Account_Login
                     Console.WriteLine(reader.GetString(0) & vbTab & reader.GetBoolean(2))
                     Dim resstr As String = Trim(reader.GetString(1))
                     Dim resstr2 As Boolean = reader.GetBoolean(2)
-                    If resstr = text2 And resstr2 = True Then
+                    If resstr = post2 And resstr2 = True Then
                         Session("identy") = "Yes"
-                        Session("usverr") = text1
+                        Session("usverr") = post1
                         Response.Redirect("~/Default.aspx")
                     Else
                         Label1.Text = "Неправильные имя пользователя или пароль!"

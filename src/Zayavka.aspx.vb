@@ -222,7 +222,7 @@ Partial Public Class _Default
                 ' culture, and with a leading space for non-negative numbers. For example 5 gives
                 ' " 5", which SQL still reads as dopn = 5. A session value that is not numeric
                 ' makes Str throw.
-                cmd = New SqlClient.SqlCommand("SELECT put FROM fotvx where dopn = " & Str(Session("nfnf")) & ";", conn)
+                cmd = New SqlClient.SqlCommand("SELECT put FROM fotvx where dopn = " & Str(If(Session("nfnf"), 0)) & ";", conn)
 
                 bookmarkReader = cmd.ExecuteReader()
                 Dim cont As String = ""
@@ -268,7 +268,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & cont)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(cont))
                             Response.Charset = ""
 
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
@@ -289,7 +289,7 @@ Partial Public Class _Default
 
                 ' In the column branch, name and bytes come from the same fotvx row, with no phvx
                 ' lookup.
-                cmd = New SqlClient.SqlCommand("SELECT foto0, put FROM fotvx where dopn = " & Str(Session("nfnf")) & ";", conn)
+                cmd = New SqlClient.SqlCommand("SELECT foto0, put FROM fotvx where dopn = " & Str(If(Session("nfnf"), 0)) & ";", conn)
 
                 bookmarkReader = cmd.ExecuteReader()
 
@@ -314,7 +314,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & cont)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(cont))
                             Response.Charset = ""
 
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
@@ -363,7 +363,7 @@ Partial Public Class _Default
             If fstream = True Then
 
                 ' Only the last put is kept, and with no row the phis lookup searches for "".
-                cmd = New SqlClient.SqlCommand("SELECT put FROM fotis where dopn = " & Str(Session("nfnf")) & ";", conn)
+                cmd = New SqlClient.SqlCommand("SELECT put FROM fotis where dopn = " & Str(If(Session("nfnf"), 0)) & ";", conn)
 
                 bookmarkReader = cmd.ExecuteReader()
                 Dim cont As String = ""
@@ -401,7 +401,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & cont)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(cont))
                             Response.Charset = ""
 
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
@@ -415,7 +415,7 @@ Partial Public Class _Default
                 bookmarkReader.Close()
             Else
 
-                cmd = New SqlClient.SqlCommand("SELECT foto0, put FROM fotis where dopn = " & Str(Session("nfnf")) & ";", conn)
+                cmd = New SqlClient.SqlCommand("SELECT foto0, put FROM fotis where dopn = " & Str(If(Session("nfnf"), 0)) & ";", conn)
 
                 bookmarkReader = cmd.ExecuteReader()
 
@@ -440,7 +440,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & cont)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(cont))
                             Response.Charset = ""
 
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
@@ -487,7 +487,7 @@ Partial Public Class _Default
             If fstream = True Then
 
                 ' Only the last put is kept, and with no row the phvn lookup searches for "".
-                cmd = New SqlClient.SqlCommand("SELECT put FROM fotvnu where dopn = " & Str(Session("nfnf")) & ";", conn)
+                cmd = New SqlClient.SqlCommand("SELECT put FROM fotvnu where dopn = " & Str(If(Session("nfnf"), 0)) & ";", conn)
 
                 bookmarkReader = cmd.ExecuteReader()
                 Dim cont As String = ""
@@ -525,7 +525,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & cont)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(cont))
                             Response.Charset = ""
 
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)
@@ -539,7 +539,7 @@ Partial Public Class _Default
                 bookmarkReader.Close()
             Else
 
-                cmd = New SqlClient.SqlCommand("SELECT foto0, put FROM fotvnu where dopn = " & Str(Session("nfnf")) & ";", conn)
+                cmd = New SqlClient.SqlCommand("SELECT foto0, put FROM fotvnu where dopn = " & Str(If(Session("nfnf"), 0)) & ";", conn)
 
                 bookmarkReader = cmd.ExecuteReader()
 
@@ -564,7 +564,7 @@ Partial Public Class _Default
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
-                            Response.AddHeader("content-disposition", "attachment;filename=" & cont)
+                            Response.AddHeader("content-disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(cont))
                             Response.Charset = ""
 
                             Response.Cache.SetCacheability(HttpCacheability.NoCache)

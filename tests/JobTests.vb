@@ -18,15 +18,18 @@ Public Class JobTests
 
     ' ---- J1 sign in ----
 
-    <Fact>
-    Public Sub SignInWithRightPasswordLandsOnTheRegister()
-        Dim browser = SignedIn("admin", "123")
+    <Theory>
+    <InlineData("admin", "123")>
+    <InlineData("d'Artagnan", "it's 50%")>
+    Public Sub SignInWithRightPasswordLandsOnTheRegister(name As String, password As String)
+        Dim browser = SignedIn(name, password)
         Assert.Equal("/Default.aspx", browser.Url.AbsolutePath)
-        Assert.Equal("Пользователь admin", browser.Title())
+        Assert.Equal("Пользователь " & name, browser.Title())
     End Sub
 
     <Theory>
     <InlineData("admin", "wrong")>
+    <InlineData("admin", "1'23")>
     <InlineData("nobody", "123")>
     <InlineData("petrov", "pw")>
     Public Sub SignInIsRefusedForWrongPasswordUnknownNameOrNoWebAccess(name As String, password As String)
@@ -207,7 +210,10 @@ Public Class JobTests
         {"Внутренние", "if=1", "Button2", "vnfile.pdf", "5152", "F103"},
         {"Внутренние", "ip=1", "Button4", "vnpril.pdf", "6162", "F105"},
         {"Внутренние", "ig=1", "Button7", "vnextra.png", "7172", "F108"},
-        {"Внутренние", "id=1", "Button11", "memo.txt", "C1C2", "F10B"}}
+        {"Внутренние", "id=1", "Button11", "memo.txt", "C1C2", "F10B"},
+        {"Входящие", "if=4", "Button8", "Отчёт за май, 2024.jpg", "0304", "F111"},
+        {"Входящие", "ip=2", "Button3", "Приложение 1; копия.pdf", "1314", "F112"},
+        {"Внутренние", "id=3", "Button11", "Служебная записка, копия.txt", "C3C4", "F113"}}
 
     <Theory>
     <MemberData(NameOf(Downloads))>
@@ -218,12 +224,24 @@ Public Class JobTests
                 Dim browser = Opened(SignedIn("admin", "123"), register, link)
                 browser.Post(button & "=" & browser.Button(button))
                 Assert.Equal("attachment", browser.Last.Content.Headers.ContentDisposition.DispositionType)
-                Assert.Equal(name, browser.Last.Content.Headers.ContentDisposition.FileName)
+                Assert.Equal(name, browser.Last.Content.Headers.ContentDisposition.FileNameStar)
                 Assert.Equal(If(stream, fileTable, column), Convert.ToHexString(browser.Body))
             Finally
                 site.SetFileStream(False)
             End Try
         Next
+    End Sub
+
+    <Theory>
+    <InlineData("Входящие", "ip=1", "Button3")>
+    <InlineData("Входящие", "if=1", "Button8")>
+    <InlineData("Внутренние", "id=1", "Button11")>
+    Public Sub DownloadAfterTheSessionEndedShowsTheSignedOutPage(register As String, link As String, button As String)
+        Dim page = Opened(SignedIn("admin", "123"), register, link)
+        Dim browser As New Browser With {.Page = page.Page, .Url = page.Url}
+        browser.Post(button & "=" & page.Button(button))
+        Assert.Equal(HttpStatusCode.OK, browser.Last.StatusCode)
+        Assert.Equal("Вход не выполнен", browser.Title())
     End Sub
 
     <Fact>

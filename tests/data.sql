@@ -4,6 +4,7 @@ INSERT INTO login9 (text, psw, webo, parent, viv, usv, [key]) VALUES (N'Отде
 INSERT INTO login9 (text, psw, webo, parent, viv, usv, [key]) VALUES (N'ivanov', N'pw', 1, N'10', 1, 1, N'2');
 INSERT INTO login9 (text, psw, webo, parent, viv, usv, [key]) VALUES (N'petrov', N'pw', 0, N'10', 0, 1, N'3');
 INSERT INTO login9 (text, psw, webo, parent, viv, usv, [key]) VALUES (N'sidorov', N'pw', 1, N'', 0, 2, N'4');
+INSERT INTO login9 (text, psw, webo, parent, viv, usv, [key]) VALUES (N'd''Artagnan', N'it''s 50%', 1, N'10', 0, 1, N'5');
 INSERT INTO login10 (usv, text, kl) VALUES (1, N'Входящая корреспонденция', 1), (1, N'Исходящая корреспонденция', 1), (1, N'Внутренние документы', 1);
 INSERT INTO login10 (usv, text, kl) VALUES (2, N'Входящая корреспонденция', 1), (2, N'Исходящая корреспонденция', 0), (2, N'Внутренние документы', 1);
 INSERT INTO rekv (nn, naim, pre1) VALUES (1, N'Главная организация', N''), (2, N'Филиал', N'Ф-');
@@ -45,3 +46,11 @@ INSERT INTO doks (name, file_stream) VALUES (N'extra1.png', 0xF106), (N'isextra.
 INSERT INTO prfile (name, file_stream) VALUES (N'scan.pdf', 0xF109);
 INSERT INTO prfile1 (name, file_stream) VALUES (N'out.doc', 0xF10A);
 INSERT INTO prfile2 (name, file_stream) VALUES (N'memo.txt', 0xF10B);
+-- File names with a space, comma, semicolon and Cyrillic letters.
+INSERT INTO vnu (nomis, org, nmestonah, datt0, tema, foto2) VALUES (3, 1, N'3', N'2024-01-09', N'Распоряжение', N'Служебная записка, копия.txt');
+INSERT INTO filevnu (nomis, foto0) VALUES (3, 0xC3C4);
+INSERT INTO prfile2 (name, file_stream) VALUES (N'Служебная записка, копия.txt', 0xF113);
+INSERT INTO fotvx (dopn, nnreg, put, foto0) VALUES (4, 1, N'Отчёт за май, 2024.jpg', 0x0304);
+INSERT INTO phvx (name, file_stream) VALUES (N'Отчёт за май, 2024.jpg', 0xF111);
+INSERT INTO vxpril (nono, nomm, pdf, foto0) VALUES (2, 1, N'Приложение 1; копия.pdf', 0x1314);
+INSERT INTO prilvx (name, file_stream) VALUES (N'Приложение 1; копия.pdf', 0xF112);

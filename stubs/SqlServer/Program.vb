@@ -173,11 +173,13 @@ Module Program
         Dim position = 0
         While r.BaseStream.Position < r.BaseStream.Length
             Dim name = New String(r.ReadChars(r.ReadByte()))
-            r.ReadByte()
+            Dim status = r.ReadByte()
             Dim value = ReadValue(r)
             If position = 0 Then
                 sql = CStr(value)
-            ElseIf position > 1 Then
+            ElseIf position > 1 AndAlso (status And 2) = 0 Then
+                ' A value sent as "default" (SqlClient does so for Nothing) is left out, so the
+                ' statement fails as SQL Server's does: the parameter was not supplied.
                 parameters(name) = value
             End If
             position += 1
