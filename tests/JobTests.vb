@@ -16,7 +16,7 @@ Public Class JobTests
         Return browser
     End Function
 
-    ' ---- J1 sign in ----
+    ' ---- sign in ----
 
     <Theory>
     <InlineData("admin", "123")>
@@ -38,7 +38,7 @@ Public Class JobTests
         Assert.Equal("Неправильные имя пользователя или пароль!", browser.Text("Label1"))
     End Sub
 
-    ' ---- J2 signed-out home ----
+    ' ---- signed-out home ----
 
     <Fact>
     Public Sub SignedOutHomeOffersTheSignInLinkAndNoList()
@@ -49,7 +49,7 @@ Public Class JobTests
         Assert.DoesNotContain("GridView1", browser.Page)
     End Sub
 
-    ' ---- J3 register list ----
+    ' ---- register list ----
 
     <Fact>
     Public Sub RegisterListsTheOrganisationsRecords()
@@ -71,7 +71,7 @@ Public Class JobTests
         Assert.DoesNotContain("value=""Исходящие""", browser.Page)
     End Sub
 
-    ' ---- J4 switch register, J5 switch organisation, J6 status filter ----
+    ' ---- switch register, switch organisation, status filter ----
 
     <Fact>
     Public Sub SwitchingRegisterShowsItsGrid()
@@ -107,7 +107,7 @@ Public Class JobTests
         Assert.Equal(10, browser.RecordIds().Count)
     End Sub
 
-    ' ---- J7 search ----
+    ' ---- search ----
 
     <Theory>
     <InlineData("ромашка", 4)>
@@ -119,7 +119,7 @@ Public Class JobTests
         Assert.Equal(If(expected = 0, New Integer() {}, {expected}), browser.RecordIds())
     End Sub
 
-    ' ---- J8 sort and page ----
+    ' ---- sort and page ----
 
     <Fact>
     Public Sub SortAndPageComeBackOnTheNextLoad()
@@ -142,7 +142,7 @@ Public Class JobTests
         Assert.DoesNotContain("Sort$nmm", browser.Page)
     End Sub
 
-    ' ---- J9 open a record ----
+    ' ---- open a record ----
 
     Private Shared Function Opened(browser As Browser, register As String, link As String) As Browser
         If register <> "Входящие" Then browser.Choose("DropDownList1", register)
@@ -178,7 +178,7 @@ Public Class JobTests
         Assert.Equal("3", browser.Text("Nomervx"))
     End Sub
 
-    ' ---- J10 pick an attached file ----
+    ' ---- pick an attached file ----
 
     <Theory>
     <InlineData("if=1", "Button8", "photo1.jpg")>
@@ -197,7 +197,7 @@ Public Class JobTests
         Assert.Equal("Открыть файл photo1.jpg", browser.Button("Button8"))
     End Sub
 
-    ' ---- J11 download a file ----
+    ' ---- download a file ----
 
     Public Shared ReadOnly Downloads As New TheoryData(Of String, String, String, String, String, String) From {
         {"Входящие", "if=1", "Button8", "photo1.jpg", "010203", "F101"},
@@ -252,7 +252,7 @@ Public Class JobTests
         Assert.Equal("Открыть файл empty.jpg", browser.Button("Button8"))
     End Sub
 
-    ' ---- J12 contact page ----
+    ' ---- contact page ----
 
     <Fact>
     Public Sub ContactPageOpens()
