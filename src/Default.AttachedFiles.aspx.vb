@@ -86,17 +86,6 @@ Partial Public Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", t2)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            ' Position of the last dot, or 0 when there is none. For "scan.v2.pdf"
-                            ' (11 chars) the last dot is at 8, so the next line keeps 11 - 8 = 3
-                            ' chars, "pdf". With no dot, Right keeps the whole trimmed name.
-                            result = InStrRev(Trim(t2), ".", -1, CompareMethod.Binary)
-                            ' Trim applies only here; the header below gets t2 untrimmed.
-                            ext = Right(Trim(t2), (Len(Trim(t2)) - result))
-
                             ' Drops any page output buffered so far, so the body holds only the
                             ' file bytes.
                             Response.Clear()
@@ -146,13 +135,6 @@ Partial Public Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", t2)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            result = InStrRev(Trim(t2), ".", -1, CompareMethod.Binary)
-                            ext = Right(Trim(t2), (Len(Trim(t2)) - result))
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -244,15 +226,6 @@ Partial Public Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", t2)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            result = InStrRev(Trim(t2), ".", -1, CompareMethod.Binary)
-                            ' For "a.b.pdf" (7 chars) the last dot is at 4, giving 7 - 4 = 3
-                            ' chars, "pdf".
-                            ext = Right(Trim(t2), (Len(Trim(t2)) - result))
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -289,13 +262,6 @@ Partial Public Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", t2)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            result = InStrRev(Trim(t2), ".", -1, CompareMethod.Binary)
-                            ext = Right(Trim(t2), (Len(Trim(t2)) - result))
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -384,13 +350,6 @@ Partial Public Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", t2)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            result = InStrRev(Trim(t2), ".", -1, CompareMethod.Binary)
-                            ext = Right(Trim(t2), (Len(Trim(t2)) - result))
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -427,13 +386,6 @@ Partial Public Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", t2)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            result = InStrRev(Trim(t2), ".", -1, CompareMethod.Binary)
-                            ext = Right(Trim(t2), (Len(Trim(t2)) - result))
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -519,13 +471,6 @@ Partial Public Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", t2)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            result = InStrRev(Trim(t2), ".", -1, CompareMethod.Binary)
-                            ext = Right(Trim(t2), (Len(Trim(t2)) - result))
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -562,13 +507,6 @@ Partial Public Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", t2)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            result = InStrRev(Trim(t2), ".", -1, CompareMethod.Binary)
-                            ext = Right(Trim(t2), (Len(Trim(t2)) - result))
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -655,13 +593,6 @@ Partial Public Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", t2)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            result = InStrRev(Trim(t2), ".", -1, CompareMethod.Binary)
-                            ext = Right(Trim(t2), (Len(Trim(t2)) - result))
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -697,13 +628,6 @@ Partial Public Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", t2)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            result = InStrRev(Trim(t2), ".", -1, CompareMethod.Binary)
-                            ext = Right(Trim(t2), (Len(Trim(t2)) - result))
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -793,13 +717,6 @@ Partial Public Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", t2)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            result = InStrRev(Trim(t2), ".", -1, CompareMethod.Binary)
-                            ext = Right(Trim(t2), (Len(Trim(t2)) - result))
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -855,13 +772,6 @@ Partial Public Class _Default
                             ' t3 is the name from vx, since filevx supplies no name of its own.
                             Console.WriteLine("{0} is unavailable.", t3)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            result = InStrRev(Trim(t3), ".", -1, CompareMethod.Binary)
-                            ext = Right(Trim(t3), (Len(Trim(t3)) - result))
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -952,13 +862,6 @@ Partial Public Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", t2)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            result = InStrRev(Trim(t2), ".", -1, CompareMethod.Binary)
-                            ext = Right(Trim(t2), (Len(Trim(t2)) - result))
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -1014,12 +917,6 @@ Partial Public Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", t3)
                         Else
-                            Dim myBytes As System.Data.SqlTypes.SqlBytes
-                            myBytes = reader.GetSqlBytes(0)
-                            Dim result As Integer
-                            Dim ext As String
-                            result = InStrRev(Trim(t3), ".", -1, CompareMethod.Binary)
-                            ext = Right(Trim(t3), (Len(Trim(t3)) - result))
                             ' Copy the file from the database
                             Response.Clear()
                             Response.Buffer = True

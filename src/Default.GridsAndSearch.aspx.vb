@@ -78,16 +78,6 @@ Partial Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", nom)
                         Else
-                            Dim file As SqlTypes.SqlBytes = reader.GetSqlBytes(0)
-
-                            Dim result As Integer
-                            ' InStrRev gives the position of the last dot. For "report.pdf" that
-                            ' is 7, and Right takes 10 - 7 = 3 characters, giving "pdf". With no
-                            ' dot the result is 0 and the whole name is taken.
-                            result = InStrRev(Trim(nom), ".")
-                            Dim ext As String
-                            ext = Right(Trim(nom), Len(Trim(nom)) - result)
-
                             Response.Clear()
                             ' Buffering lets Clear discard any page markup already written, so
                             ' only the file bytes reach the client.
@@ -140,13 +130,6 @@ Partial Class _Default
                         If reader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", nom)
                         Else
-                            Dim file As SqlTypes.SqlBytes = reader.GetSqlBytes(0)
-
-                            Dim result As Integer
-                            result = InStrRev(Trim(nom), ".")
-                            Dim ext As String
-                            ext = Right(Trim(nom), Len(Trim(nom)) - result)
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -200,8 +183,6 @@ Partial Class _Default
 
 
             Dim cur As String = e.Row.Cells(0).Text
-            Dim sasd As String
-            sasd = Str(Day(Date.Now))
             e.Row.Attributes("onMouseOver") = "this.bgColor='wheat';"
             e.Row.Attributes("onMouseLeave") = "this.bgColor='#efeeef';"
             e.Row.Attributes("style") = "CURSOR: hand;"
@@ -220,8 +201,6 @@ Partial Class _Default
 
 
             Dim cur As String = e.Row.Cells(0).Text
-            Dim sasd As String
-            sasd = Str(Day(Date.Now))
             e.Row.Attributes("onMouseOver") = "this.bgColor='wheat';"
             e.Row.Attributes("onMouseLeave") = "this.bgColor='#efeeef';"
             e.Row.Attributes("style") = "CURSOR: hand;"
@@ -238,8 +217,6 @@ Partial Class _Default
 
 
             Dim cur As String = e.Row.Cells(0).Text
-            Dim sasd As String
-            sasd = Str(Day(Date.Now))
             e.Row.Attributes("onMouseOver") = "this.bgColor='wheat';"
             e.Row.Attributes("onMouseLeave") = "this.bgColor='#efeeef';"
             e.Row.Attributes("style") = "CURSOR: hand;"
@@ -256,8 +233,6 @@ Partial Class _Default
 
 
             Dim cur As String = e.Row.Cells(0).Text
-            Dim sasd As String
-            sasd = Str(Day(Date.Now))
             e.Row.Attributes("onMouseOver") = "this.bgColor='wheat';"
             e.Row.Attributes("onMouseLeave") = "this.bgColor='#efeeef';"
             e.Row.Attributes("style") = "CURSOR: hand;"

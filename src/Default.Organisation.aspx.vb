@@ -23,7 +23,6 @@ Partial Public Class _Default
         Session("dese") = 1
 
         Dim kk1 As Decimal
-        Dim jur As String
         Dim pop As String
         Dim ppass As Boolean
 
@@ -72,7 +71,6 @@ Partial Public Class _Default
                 Do While reader.Read()
                     Console.WriteLine(reader.GetString(0) & vbTab & reader.GetString(1))
                     Session("aad") = reader.GetString(0)
-                    jur = reader.GetString(0)
                 Loop
 
             Else

@@ -13,7 +13,6 @@ Partial Public Class _Default
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim con, str0, con1, str1, con2, str2 As String
         Dim logddd As String
-        Dim aadtext As String
         Dim nomervx As Decimal
         Dim nomervnarxiss As Decimal
         Dim nomervneinarx, nomervneinarxis As Decimal
@@ -94,7 +93,6 @@ Partial Public Class _Default
                     While reader15.Read()
                         Console.WriteLine(reader15.GetString(0) & vbTab & reader15.GetString(1))
                         Session("aad") = Trim(reader15.GetString(0))
-                        aadtext = reader15.GetString(0)
                     End While
                 Else
                     Console.WriteLine("No rows found.")

@@ -38,7 +38,6 @@ Partial Public Class _Default
         Panel5.Visible = False
         Panel6.Visible = False
         Dim bas As Decimal
-        Dim tt As String
         Dim t1 As String
         Dim cby As Boolean
 
@@ -90,7 +89,6 @@ Partial Public Class _Default
                 While reader.Read()
                     Console.WriteLine(reader.GetString(0) & vbTab & reader.GetString(1))
                     Session("aad") = reader.GetString(0)
-                    tt = reader.GetString(0)
                 End While
 
             Else

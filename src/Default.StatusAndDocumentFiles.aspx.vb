@@ -16,7 +16,6 @@ Partial Public Class _Default
     Protected Sub DropDownList3_SelectedIndexChanged(sender As Object, e As EventArgs) Handles DropDownList3.SelectedIndexChanged
 
         Dim bas As Decimal
-        Dim orgText As String
         Dim avt As String = "не задан"
         Dim bol As Boolean
 
@@ -65,7 +64,6 @@ Partial Public Class _Default
                 While sqlread.Read
                     Console.WriteLine(sqlread.GetString(0) + vbTab + sqlread.GetString(1))
                     Session.Item("aad") = sqlread.GetString(0)
-                    orgText = sqlread.GetString(0)
                 End While
             Else
                 Console.WriteLine("No rows found.")
@@ -254,14 +252,6 @@ Partial Public Class _Default
                         If bookmarkReader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", cont)
                         Else
-                            Dim data As System.Data.SqlTypes.SqlBytes = _
-                                bookmarkReader.GetSqlBytes(0)
-
-                            Dim Extension As Integer, FileName As String
-
-                            Extension = InStrRev(Trim(cont), ".")
-                            FileName = Right(Trim(cont), Len(Trim(cont)) - Extension)
-
                             ' Clear drops page output already buffered, so the response carries
                             ' only the file bytes. An empty Charset keeps a charset off the binary
                             ' Content-Type.
@@ -303,14 +293,6 @@ Partial Public Class _Default
                         If bookmarkReader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", cont)
                         Else
-                            Dim data As System.Data.SqlTypes.SqlBytes = _
-                                bookmarkReader.GetSqlBytes(0)
-
-                            Dim Extension As Integer, FileName As String
-
-                            Extension = InStrRev(Trim(cont), ".")
-                            FileName = Right(Trim(cont), Len(Trim(cont)) - Extension)
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -390,14 +372,6 @@ Partial Public Class _Default
                         If bookmarkReader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", cont)
                         Else
-                            Dim data As System.Data.SqlTypes.SqlBytes = _
-                                bookmarkReader.GetSqlBytes(0)
-
-                            Dim Extension As Integer, FileName As String
-
-                            Extension = InStrRev(Trim(cont), ".")
-                            FileName = Right(Trim(cont), Len(Trim(cont)) - Extension)
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -429,14 +403,6 @@ Partial Public Class _Default
                         If bookmarkReader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", cont)
                         Else
-                            Dim data As System.Data.SqlTypes.SqlBytes = _
-                                bookmarkReader.GetSqlBytes(0)
-
-                            Dim Extension As Integer, FileName As String
-
-                            Extension = InStrRev(Trim(cont), ".")
-                            FileName = Right(Trim(cont), Len(Trim(cont)) - Extension)
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -514,14 +480,6 @@ Partial Public Class _Default
                         If bookmarkReader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", cont)
                         Else
-                            Dim data As System.Data.SqlTypes.SqlBytes = _
-                                bookmarkReader.GetSqlBytes(0)
-
-                            Dim Extension As Integer, FileName As String
-
-                            Extension = InStrRev(Trim(cont), ".")
-                            FileName = Right(Trim(cont), Len(Trim(cont)) - Extension)
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
@@ -553,14 +511,6 @@ Partial Public Class _Default
                         If bookmarkReader.IsDBNull(0) Then
                             Console.WriteLine("{0} is unavailable.", cont)
                         Else
-                            Dim data As System.Data.SqlTypes.SqlBytes = _
-                                bookmarkReader.GetSqlBytes(0)
-
-                            Dim Extension As Integer, FileName As String
-
-                            Extension = InStrRev(Trim(cont), ".")
-                            FileName = Right(Trim(cont), Len(Trim(cont)) - Extension)
-
                             Response.Clear()
                             Response.Buffer = True
                             Response.ContentType = "application/octet-stream"
