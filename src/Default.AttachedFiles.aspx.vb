@@ -24,7 +24,7 @@ Partial Public Class _Default
         Using con As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim cmd As SqlCommand
             Dim t2 As String
-            Dim fembra As Boolean
+            Dim fstream As Boolean
             ' Expects a bit column; GetBoolean throws if the value read is NULL.
             cmd = New SqlCommand("SELECT fstream FROM nast;", con)
 
@@ -36,7 +36,7 @@ Partial Public Class _Default
                     Console.WriteLine(reader.GetBoolean(0))
                     ' Each row overwrites the flag, so with several rows in nast the last one read
                     ' decides. With no rows it stays False and the column path below is taken.
-                    fembra = reader.GetBoolean(0)
+                    fstream = reader.GetBoolean(0)
 
                 End While
             Else
@@ -47,7 +47,7 @@ Partial Public Class _Default
             ' MARS.
             reader.Close()
 
-            If fembra = True Then
+            If fstream = True Then
                 cmd = New SqlCommand("SELECT pdf" &
        " FROM vxpril" &
        " where" &
@@ -173,7 +173,7 @@ Partial Public Class _Default
         Using con As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim cmd As SqlCommand
             Dim t2 As String
-            Dim fembra As Boolean
+            Dim fstream As Boolean
             cmd = New SqlCommand("SELECT fstream FROM nast;", con)
 
             con.Open()
@@ -183,7 +183,7 @@ Partial Public Class _Default
                 While reader.Read()
                     Console.WriteLine(reader.GetBoolean(0))
                     ' The last row of nast decides; with no rows the column path is taken.
-                    fembra = reader.GetBoolean(0)
+                    fstream = reader.GetBoolean(0)
 
                 End While
             Else
@@ -192,7 +192,7 @@ Partial Public Class _Default
             ' Closed before reuse, since the connection holds only one open reader at a time.
             reader.Close()
 
-            If fembra = True Then
+            If fstream = True Then
 
                 cmd = New SqlCommand("SELECT pdf" &
        " FROM vnpril" &
@@ -298,7 +298,7 @@ Partial Public Class _Default
         Using con As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim cmd As SqlCommand
             Dim t2 As String
-            Dim fembra As Boolean
+            Dim fstream As Boolean
             cmd = New SqlCommand("SELECT fstream FROM nast;", con)
 
             con.Open()
@@ -308,7 +308,7 @@ Partial Public Class _Default
                 While reader.Read()
                     Console.WriteLine(reader.GetBoolean(0))
                     ' The last row of nast decides; with no rows the column path is taken.
-                    fembra = reader.GetBoolean(0)
+                    fstream = reader.GetBoolean(0)
 
                 End While
             Else
@@ -316,7 +316,7 @@ Partial Public Class _Default
             End If
             reader.Close()
 
-            If fembra = True Then
+            If fstream = True Then
                 cmd = New SqlCommand("SELECT foto1" &
        " FROM avxof" &
        " where" &
@@ -420,7 +420,7 @@ Partial Public Class _Default
         Using con As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim cmd As SqlCommand
             Dim t2 As String
-            Dim fembra As Boolean
+            Dim fstream As Boolean
             cmd = New SqlCommand("SELECT fstream FROM nast;", con)
 
             con.Open()
@@ -430,7 +430,7 @@ Partial Public Class _Default
                 While reader.Read()
                     Console.WriteLine(reader.GetBoolean(0))
                     ' The last row of nast decides; with no rows the column path is taken.
-                    fembra = reader.GetBoolean(0)
+                    fstream = reader.GetBoolean(0)
 
                 End While
             Else
@@ -438,7 +438,7 @@ Partial Public Class _Default
             End If
             reader.Close()
 
-            If fembra = True Then
+            If fstream = True Then
                 cmd = New SqlCommand("SELECT foto1" &
        " FROM aisof" &
        " where" &
@@ -542,7 +542,7 @@ Partial Public Class _Default
         Using con As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim cmd As SqlCommand
             Dim t2 As String
-            Dim fembra As Boolean
+            Dim fstream As Boolean
             cmd = New SqlCommand("SELECT fstream FROM nast;", con)
 
             con.Open()
@@ -552,7 +552,7 @@ Partial Public Class _Default
                 While reader.Read()
                     Console.WriteLine(reader.GetBoolean(0))
                     ' The last row of nast decides; with no rows the column path is taken.
-                    fembra = reader.GetBoolean(0)
+                    fstream = reader.GetBoolean(0)
 
                 End While
             Else
@@ -560,7 +560,7 @@ Partial Public Class _Default
             End If
             reader.Close()
 
-            If fembra = True Then
+            If fstream = True Then
                 cmd = New SqlCommand("SELECT foto1" &
        " FROM avnof" &
        " where" &
@@ -666,7 +666,7 @@ Partial Public Class _Default
         Using con As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim cmd As SqlCommand
             Dim t2 As String
-            Dim fembra As Boolean
+            Dim fstream As Boolean
             cmd = New SqlCommand("SELECT fstream FROM nast;", con)
 
             con.Open()
@@ -676,7 +676,7 @@ Partial Public Class _Default
                 While reader.Read()
                     Console.WriteLine(reader.GetBoolean(0))
                     ' The last row of nast decides; with no rows the column path is taken.
-                    fembra = reader.GetBoolean(0)
+                    fstream = reader.GetBoolean(0)
 
                 End While
             Else
@@ -684,7 +684,7 @@ Partial Public Class _Default
             End If
             reader.Close()
 
-            If fembra = True Then
+            If fstream = True Then
                 cmd = New SqlCommand("SELECT foto2" &
        " FROM vx" &
        " where" &
@@ -809,7 +809,7 @@ Partial Public Class _Default
         Using con As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim cmd As SqlCommand
             Dim t2 As String
-            Dim fembra As Boolean
+            Dim fstream As Boolean
             cmd = New SqlCommand("SELECT fstream FROM nast;", con)
 
             con.Open()
@@ -819,14 +819,14 @@ Partial Public Class _Default
                 While reader.Read()
                     Console.WriteLine(reader.GetBoolean(0))
                     ' The last row of nast decides; with no rows the column path is taken.
-                    fembra = reader.GetBoolean(0)
+                    fstream = reader.GetBoolean(0)
                 End While
             Else
                 Console.WriteLine("No rows found.")
             End If
             reader.Close()
 
-            If fembra = True Then
+            If fstream = True Then
 
                 ' The table name is bracketed because IS is a reserved word in T-SQL and would not
                 ' parse bare.

@@ -22,7 +22,7 @@ Partial Class _Default
 
             Dim reader As SqlDataReader
 
-            Dim lll As Boolean
+            Dim fstream As Boolean
 
             ' If nast has several rows, the last one read wins. With no rows the flag stays False
             ' and the filevnu branch runs.
@@ -35,14 +35,14 @@ Partial Class _Default
                 ' Call Read before accessing data.
                 While reader.Read()
                     Console.WriteLine(reader.GetBoolean(0))
-                    lll = reader.GetBoolean(0)
+                    fstream = reader.GetBoolean(0)
                 End While
             Else
                 Console.WriteLine("No rows found.")
             End If
             reader.Close()
 
-            If lll Then
+            If fstream Then
 
                 ' The file name comes from vnu.foto2. Every row is read, so the last match is
                 ' used.
@@ -159,17 +159,17 @@ Partial Class _Default
     ''' </summary>
     Protected Sub GridView_RowDataBound(sender As Object, e As GridViewRowEventArgs)
 
-        Dim messageError As String
-        messageError = "0"
+        Dim currentRecord As String
+        currentRecord = "0"
         If Session("nini") > 0 Then
             ' Str puts a leading space before positive numbers, so Str(42) is " 42". Trim makes it
             ' "42" to match the cell text.
-            messageError = Trim(Str(Session("nini")))
+            currentRecord = Trim(Str(Session("nini")))
         End If
 
         ' This check runs for header and footer rows too. It compares cell text, so cell 0 must
         ' show the bare record number.
-        If Trim(e.Row.Cells(0).Text) = messageError Then
+        If Trim(e.Row.Cells(0).Text) = currentRecord Then
             e.Row.Cells(0).BackColor = Color.LightGray
             e.Row.Cells(1).BackColor = Color.LightGray
             e.Row.Cells(2).BackColor = Color.LightGray
@@ -286,10 +286,10 @@ Partial Class _Default
         searchtext = Replace(searchtext, "drop ", "")
         searchtext = Replace(searchtext, "DROP ", "")
         Session("serr") = searchtext
-        ' vivivi is a page field, and page fields start as False on every request. False returns
-        ' all records of the organisation. True keeps only rows where one of pop1..pop5 equals
-        ' @uusa or @adda.
-        If vivivi = False Then
+        ' ownDocumentsOnly is a page field, and page fields start as False on every request. False
+        ' returns all records of the organisation. True keeps only rows where one of pop1..pop5
+        ' equals @uusa or @adda.
+        If ownDocumentsOnly = False Then
 
             ' nmm is nmestonah as an integer. ISNUMERIC alone accepts values such as "1e5". The
             ' NOT LIKE check limits it to digits, signs and spaces, and anything else becomes ''

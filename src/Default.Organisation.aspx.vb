@@ -23,12 +23,12 @@ Partial Public Class _Default
         Session("dese") = 1
 
         Dim kk1 As Decimal
-        Dim pop As String
+        Dim parentKey As String
         Dim ppass As Boolean
 
-        pop = "не задан"
-        ' ppass starts as True, so a user with no row in login9 gets the filtered listing. pop
-        ' keeps its default, so the second lookup then searches for that literal key.
+        parentKey = "не задан"
+        ' ppass starts as True, so a user with no row in login9 gets the filtered listing.
+        ' parentKey keeps its default, so the second lookup then searches for that literal key.
         ppass = 1
         kk1 = 1
 
@@ -47,7 +47,7 @@ Partial Public Class _Default
                 Do While reader.Read()
                     Console.WriteLine(reader.GetString(0) & vbTab & reader.GetBoolean(1))
                     Session("aab") = reader.GetString(0)
-                    pop = reader.GetString(0)
+                    parentKey = reader.GetString(0)
                     ppass = reader.GetBoolean(1)
                     Session("vivas") = reader.GetBoolean(1)
                 Loop
@@ -63,7 +63,7 @@ Partial Public Class _Default
             ' Finds the top-level entry (parent = '0_') whose key is the user's parent. Its text
             ' goes to Session("aad").
             command = New SqlCommand("SELECT text, parent FROM login9 where [key] = @pop and parent = '0_' ;", con)
-            command.Parameters.AddWithValue("@pop", pop)
+            command.Parameters.AddWithValue("@pop", parentKey)
             reader = command.ExecuteReader
             If reader.HasRows Then
 

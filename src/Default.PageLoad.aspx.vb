@@ -24,14 +24,14 @@ Partial Public Class _Default
         str0 = ""
         str1 = ""
         str2 = ""
-        Dim logusssss As String
+        Dim parentKey As String
         Dim nis As Decimal
         ' This placeholder is used as the [key] in the second login9 lookup when the user has no
         ' login9 row.
-        logusssss = "не задан"
-        ' vivivi starts at 1, so a user without a login9 row gets the restricted lists and the
-        ' per-record checks.
-        vivivi = 1
+        parentKey = "не задан"
+        ' ownDocumentsOnly starts as True, so a user without a login9 row gets the restricted lists
+        ' and the per-record checks.
+        ownDocumentsOnly = True
         ' baas stays 1 until a rekv row replaces it.
         nis = 1
         Dim naimo As Decimal
@@ -71,8 +71,8 @@ Partial Public Class _Default
                         ' GetString, GetBoolean and GetDecimal throw on NULL or on a column of
                         ' another type. Every column read this way must be non-NULL.
                         Session("aab") = reader15.GetString(0)
-                        logusssss = reader15.GetString(0)
-                        vivivi = reader15.GetBoolean(1)
+                        parentKey = reader15.GetString(0)
+                        ownDocumentsOnly = reader15.GetBoolean(1)
                         naimo = reader15.GetDecimal(2)
                         Session("vivas") = reader15.GetBoolean(1)
                     End While
@@ -85,7 +85,7 @@ Partial Public Class _Default
                 ' '0_') count. The trimmed text becomes aad, the second name accepted by every pop
                 ' check. With no match, aad keeps whatever the session already held.
                 cmd15 = New SqlCommand("SELECT text, parent FROM login9 where [key] = @key and parent = '0_' ;", con15)
-                cmd15.Parameters.AddWithValue("@key", logusssss)
+                cmd15.Parameters.AddWithValue("@key", parentKey)
                 ' Call Read before accessing the data.
                 reader15 = cmd15.ExecuteReader()
                 If reader15.HasRows Then
@@ -584,10 +584,10 @@ Partial Public Class _Default
                     Session("nfnfp") = 0
                     Session("nfnfg") = 0
 
-                    ' When vivivi is 0 (the viv flag from login9), the per-record check is skipped
-                    ' and any number in the URL is stored as is. CInt rounds halves to even, so
-                    ' "42.5" gives 42 and "43.5" gives 44.
-                    If vivivi = 0 Then
+                    ' When ownDocumentsOnly is False (the viv flag from login9), the per-record
+                    ' check is skipped and any number in the URL is stored as is. CInt rounds
+                    ' halves to even, so "42.5" gives 42 and "43.5" gives 44.
+                    If ownDocumentsOnly = False Then
                         If varr3 = "id=" Then
                             Session("nini") = CInt(varr1)
                         End If
@@ -605,7 +605,7 @@ Partial Public Class _Default
                         Response.Redirect("Default.aspx")
                     Else
 
-                        ' When vivivi is not 0, the record's pop1 to pop5 must contain either
+                        ' When ownDocumentsOnly is True, the record's pop1 to pop5 must contain either
                         ' usverr or aad after Trim. Otherwise the session id is set to 0. If the
                         ' record does not exist, this block does not write the session value at
                         ' all.
@@ -992,7 +992,7 @@ Partial Public Class _Default
                     ' this branch.
                     Session("nfnf") = 0
                     Session("nfnfg") = 0
-                    If vivivi = 0 Then
+                    If ownDocumentsOnly = False Then
                         If varr3 = "id=" Then
                             Session("nini") = CInt(varr1)
                         End If
@@ -1349,7 +1349,7 @@ Partial Public Class _Default
                     Session("nfnf") = 0
                     Session("nfnfp") = 0
                     Session("nfnfg") = 0
-                    If vivivi = 0 Then
+                    If ownDocumentsOnly = False Then
                         If varr3 = "id=" Then
                             Session("nini") = CInt(varr1)
                         End If
@@ -1566,10 +1566,10 @@ Partial Public Class _Default
 
                 If DropDownList3.SelectedValue = "Все" Then
 
-                    ' When vivivi is 0, every row of organization @bassa is listed. Otherwise a
-                    ' row must have @uusa or @adda in one of pop1 to pop5, which mirrors the
-                    ' per-record check used for links.
-                    If vivivi = 0 Then
+                    ' When ownDocumentsOnly is False, every row of organization @bassa is listed.
+                    ' Otherwise a row must have @uusa or @adda in one of pop1 to pop5, which
+                    ' mirrors the per-record check used for links.
+                    If ownDocumentsOnly = False Then
                         ' nmm casts nmestonah to INT only when ISNUMERIC accepts it and it
                         ' contains nothing but digits, spaces, "+" and "-". Otherwise it casts '',
                         ' which SQL Server turns into 0. So "125" gives 125, while "12/1" and
@@ -1593,7 +1593,7 @@ Partial Public Class _Default
                 End If
 
                 If DropDownList3.SelectedValue = "Не исполненные" Then
-                    If vivivi = 0 Then
+                    If ownDocumentsOnly = False Then
                         ' "Не исполненные" means an empty completion column: dsnk0 for vx, and
                         ' datisp0 for [is] and vnu. A NULL there matches neither = '' nor <> '',
                         ' so such rows appear under neither status.
@@ -1607,7 +1607,7 @@ Partial Public Class _Default
                     End If
                 End If
                 If DropDownList3.SelectedValue = "На контроле" Then
-                    If vivivi = 0 Then
+                    If ownDocumentsOnly = False Then
                         ' "На контроле" uses ktr for vx and kon for [is] and vnu. Only rows with
                         ' the flag set to 1 qualify.
                         SqlDataSource1.SelectCommand = "SELECT *, CAST(datt0 AS date) AS datt, CAST(dkk0 AS date) AS dkk, CAST((case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then nmestonah else '' end) AS INT) AS nmm FROM [vx] WHERE [ktr]=1 and [org]= @bassa ORDER BY nom DESC"
@@ -1620,7 +1620,7 @@ Partial Public Class _Default
                     End If
                 End If
                 If DropDownList3.SelectedValue = "Исполненные" Then
-                    If vivivi = 0 Then
+                    If ownDocumentsOnly = False Then
                         ' "Исполненные" is the exact complement of "Не исполненные" for non-NULL
                         ' values.
                         SqlDataSource1.SelectCommand = "SELECT *, CAST(datt0 AS date) AS datt, CAST(dkk0 AS date) AS dkk, CAST((case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then nmestonah else '' end) AS INT) AS nmm FROM [vx] WHERE [dsnk0]<>'' and [org]= @bassa ORDER BY nom DESC"
@@ -1635,7 +1635,7 @@ Partial Public Class _Default
 
             Else
 
-                If vivivi = 0 Then
+                If ownDocumentsOnly = False Then
                     ' @serch is wrapped in % on both ends, so it matches anywhere in any listed
                     ' column. The column lists differ per table: only vx searches otmet and
                     ' nashin, only [is] searches doppol1 to doppol4, and only vnu searches poluch.

@@ -38,12 +38,12 @@ Partial Public Class _Default
         Panel5.Visible = False
         Panel6.Visible = False
         Dim bas As Decimal
-        Dim t1 As String
+        Dim parentKey As String
         Dim cby As Boolean
 
         ' These are the fallbacks when the user has no row in login9. cby stays True, so the
         ' narrower queries limited to the user's own items are used, and Session("baas") stays 1.
-        t1 = "не задан"
+        parentKey = "не задан"
         cby = True
         bas = 1
         Session("baas") = bas
@@ -65,7 +65,7 @@ Partial Public Class _Default
                 While reader.Read()
                     Console.WriteLine(reader.GetString(0) & vbTab & reader.GetBoolean(1))
                     Session("aab") = reader.GetString(0)
-                    t1 = reader.GetString(0)
+                    parentKey = reader.GetString(0)
                     cby = reader.GetBoolean(1)
                     Session("vivas") = reader.GetBoolean(1)
                 End While
@@ -81,7 +81,7 @@ Partial Public Class _Default
             ' The organisation is looked up by the parent key found above, among rows whose parent
             ' is '0_'. If no row matches, Session("aad") keeps whatever it held before.
             cmd = New SqlCommand("SELECT text, parent FROM login9 where [key] = @key and parent = '0_' ;", sqlConnection1)
-            cmd.Parameters.AddWithValue("@key", t1)
+            cmd.Parameters.AddWithValue("@key", parentKey)
             reader = cmd.ExecuteReader()
 
             If reader.HasRows Then

@@ -16,7 +16,7 @@ Partial Public Class _Default
     Protected Sub DropDownList3_SelectedIndexChanged(sender As Object, e As EventArgs) Handles DropDownList3.SelectedIndexChanged
 
         Dim bas As Decimal
-        Dim avt As String = "не задан"
+        Dim parentKey As String = "не задан"
         Dim bol As Boolean
 
         bol = True
@@ -30,8 +30,8 @@ Partial Public Class _Default
         Using conn As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
 
             Dim cmd1 As New SqlCommand("SELECT parent, viv FROM login9 where text = @usverr;", conn)
-            ' If several login9 rows share this text, the last one read wins. With none, avt keeps
-            ' its default, which then becomes the key of the next lookup, and bol stays True.
+            ' If several login9 rows share this text, the last one read wins. With none, parentKey
+            ' keeps its default, which then becomes the key of the next lookup, and bol stays True.
             cmd1.Parameters.AddWithValue("@usverr", Convert.ToString(Session("usverr")))
             conn.Open()
 
@@ -42,7 +42,7 @@ Partial Public Class _Default
                 While sqlread.Read
                     Console.WriteLine(sqlread.GetString(0) & vbTab & sqlread.GetBoolean(1))
                     Session.Item("aab") = sqlread.GetString(0)
-                    avt = sqlread.GetString(0)
+                    parentKey = sqlread.GetString(0)
                     bol = sqlread.GetBoolean(1)
                     Session("vivas") = sqlread.GetBoolean(1)
                 End While
@@ -52,10 +52,10 @@ Partial Public Class _Default
 
             sqlread.Close()
 
-            ' This lookup depends on avt from the first query. It finds the login9 row with parent
-            ' '0_' whose key equals that parent, and its text goes to Session("aad").
+            ' This lookup depends on parentKey from the first query. It finds the login9 row with
+            ' parent '0_' whose key equals that parent, and its text goes to Session("aad").
             cmd1 = New SqlCommand("SELECT text, parent FROM login9 where [key] = @key and parent = '0_' ;", conn)
-            cmd1.Parameters.AddWithValue("@key", avt)
+            cmd1.Parameters.AddWithValue("@key", parentKey)
 
             sqlread = cmd1.ExecuteReader()
 

@@ -159,7 +159,7 @@ Partial Public Class _Default
     ''' that must survive between requests has to go through view state or session.
     ''' </summary>
     Dim jurrooo As String
-    Dim vivivi As Boolean
+    Dim ownDocumentsOnly As Boolean
     ''' <summary>
     ''' searchtext holds a value only for the request that sets it. A later button click sees
     ''' Nothing here unless the same request assigns it again.
