@@ -22,7 +22,7 @@ Partial Public Class _Default
         Session("sese") = ""
         Session("dese") = 1
 
-        Dim kk1 As Decimal
+        Dim bas As Decimal
         Dim parentKey As String
         Dim ppass As Boolean
 
@@ -30,10 +30,10 @@ Partial Public Class _Default
         ' ppass starts as True, so a user with no row in login9 gets the filtered listing.
         ' parentKey keeps its default, so the second lookup then searches for that literal key.
         ppass = 1
-        kk1 = 1
+        bas = 1
 
         ' If the organization name has no row in rekv, Session("baas") stays 1.
-        Session("baas") = kk1
+        Session("baas") = bas
         Using con As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim command As New SqlCommand("SELECT parent, viv FROM login9 where text = @usverr;", con)
             ' Convert.ToString turns a missing session value into an empty string, so the query
@@ -176,9 +176,9 @@ Partial Public Class _Default
         ' These values are written only after all lookups and binding succeed. An exception
         ' earlier leaves the previous selection in session.
         Session("organ") = "Yes"
-        jurrooo = DropDownList2.SelectedValue
+        organisationName = DropDownList2.SelectedValue
 
-        Session("orgaa") = jurrooo
+        Session("orgaa") = organisationName
 
     End Sub
 

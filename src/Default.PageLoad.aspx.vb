@@ -12,7 +12,7 @@ Partial Public Class _Default
     ''' </summary>
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim con, str0, con1, str1, con2, str2 As String
-        Dim logddd As String
+        Dim storedOrganisation As String
         Dim nomervx As Decimal
         Dim nomervnarxiss As Decimal
         Dim nomervneinarx, nomervneinarxis As Decimal
@@ -34,8 +34,8 @@ Partial Public Class _Default
         ownDocumentsOnly = True
         ' baas stays 1 until a rekv row replaces it.
         nis = 1
-        Dim naimo As Decimal
-        naimo = 0
+        Dim rightsSet As Decimal
+        rightsSet = 0
         Dim prva1, prva2, prva3 As Boolean
         ' These flags stay False unless login10 has a matching row with kl set.
         prva1 = 0
@@ -73,7 +73,7 @@ Partial Public Class _Default
                         Session("aab") = reader15.GetString(0)
                         parentKey = reader15.GetString(0)
                         ownDocumentsOnly = reader15.GetBoolean(1)
-                        naimo = reader15.GetDecimal(2)
+                        rightsSet = reader15.GetDecimal(2)
                         Session("vivas") = reader15.GetBoolean(1)
                     End While
                 Else
@@ -99,10 +99,10 @@ Partial Public Class _Default
                 End If
                 reader15.Close()
 
-                ' naimo is the usv read from login9, or 0 when the user has no row. The kl flag of
+                ' rightsSet is the usv read from login9, or 0 when the user has no row. The kl flag of
                 ' the login10 row named by the category text decides whether that category is
                 ' offered.
-                cmd15 = New SqlCommand("SELECT text, kl FROM login10 where usv = " & Str(naimo) & " and text='Входящая корреспонденция' ;", con15)
+                cmd15 = New SqlCommand("SELECT text, kl FROM login10 where usv = " & Str(rightsSet) & " and text='Входящая корреспонденция' ;", con15)
 
                 reader15 = cmd15.ExecuteReader()
                 If reader15.HasRows Then
@@ -116,7 +116,7 @@ Partial Public Class _Default
                 End If
                 reader15.Close()
 
-                cmd15 = New SqlCommand("SELECT text, kl FROM login10 where usv = " & Str(naimo) & " and text='Исходящая корреспонденция' ;", con15)
+                cmd15 = New SqlCommand("SELECT text, kl FROM login10 where usv = " & Str(rightsSet) & " and text='Исходящая корреспонденция' ;", con15)
                 ' Call Read before accessing the data.
                 reader15 = cmd15.ExecuteReader()
                 If reader15.HasRows Then
@@ -130,7 +130,7 @@ Partial Public Class _Default
                 End If
                 reader15.Close()
 
-                cmd15 = New SqlCommand("SELECT text, kl FROM login10 where usv = " & Str(naimo) & " and text='Внутренние документы' ;", con15)
+                cmd15 = New SqlCommand("SELECT text, kl FROM login10 where usv = " & Str(rightsSet) & " and text='Внутренние документы' ;", con15)
                 ' Call Read before accessing the data.
                 reader15 = cmd15.ExecuteReader()
                 If reader15.HasRows Then
@@ -156,34 +156,34 @@ Partial Public Class _Default
                     DropDownList1.Items.Remove("Внутренние")
                 End If
 
-                ' logddd is read before the rekv block below may set orgaa. On the request that
-                ' first stores orgaa, the second rekv lookup still sees the old session value.
-                logddd = Session("orgaa")
+                ' storedOrganisation is read before the rekv block below may set orgaa. On the request
+                ' that first stores orgaa, the second rekv lookup still sees the old session value.
+                storedOrganisation = Session("orgaa")
                 If IsPostBack = False Then
                     ' This runs only on first load, and only when the stored name is longer than
                     ' one character. The value must be one of DropDownList2's items, or setting
                     ' SelectedValue throws.
-                    If Len(Trim(logddd)) > 1 Then DropDownList2.SelectedValue = logddd
+                    If Len(Trim(storedOrganisation)) > 1 Then DropDownList2.SelectedValue = storedOrganisation
                 End If
 
                 ' An unset babba compares as 0, so the default-organization lookup runs until
                 ' babba becomes 1.
                 If Session("babba") <> 1 Then
 
-                    Dim idid As Decimal
-                    idid = 0
+                    Dim needsDefault As Decimal
+                    needsDefault = 0
 
                     ' Only the presence of an nn = 1 row matters here. If one exists, the default
                     ' lookup is skipped and baas comes from the lookups below.
                     cmd15 = New SqlCommand("SELECT nn,pre1,pre2,pre3,pos1,pos2,pos3 FROM rekv where nn=1 ;", con15)
                     reader15 = cmd15.ExecuteReader()
                     If reader15.HasRows Then
-                        idid = 0
+                        needsDefault = 0
                     Else
-                        idid = 1
+                        needsDefault = 1
                     End If
                     reader15.Close()
-                    If idid = 1 Then
+                    If needsDefault = 1 Then
 
                         ' Rows arrive in descending nn order and each one overwrites nis, so the
                         ' last row read (the lowest nn) sets baas. naim is applied only on first
@@ -203,8 +203,8 @@ Partial Public Class _Default
                                     If Len(Trim(reader15.GetString(7))) > 1 Then
                                         DropDownList2.SelectedValue = reader15.GetString(7)
                                         Session("babba") = 1
-                                        jurrooo = reader15.GetString(7)
-                                        Session("orgaa") = jurrooo
+                                        organisationName = reader15.GetString(7)
+                                        Session("orgaa") = organisationName
                                     End If
                                 End If
                             End While
@@ -214,14 +214,14 @@ Partial Public Class _Default
                         End If
                         reader15.Close()
 
-                        idid = 0
+                        needsDefault = 0
 
                     End If
                 End If
 
                 ' The organization chosen in DropDownList2 gives baas and the pre and pos columns.
-                ' The lookup by logddd runs after this one and overrides all of them when it finds
-                ' a row.
+                ' The lookup by storedOrganisation runs after this one and overrides all of them when it
+                ' finds a row.
                 cmd15 = New SqlCommand("SELECT nn,pre1,pre2,pre3,pos1,pos2,pos3 FROM rekv where naim=@naim;", con15)
                 cmd15.Parameters.AddWithValue("@naim", Trim(DropDownList2.SelectedValue))
                 ' Call Read before accessing the data.
@@ -247,7 +247,7 @@ Partial Public Class _Default
                 ' Trim(Nothing) gives "", so an unset orgaa looks up naim = '' and normally leaves
                 ' the values from the lookup above in place.
                 cmd15 = New SqlCommand("SELECT nn,pre1,pre2,pre3,pos1,pos2,pos3 FROM rekv where naim=@naim;", con15)
-                cmd15.Parameters.AddWithValue("@naim", Trim(logddd))
+                cmd15.Parameters.AddWithValue("@naim", Trim(storedOrganisation))
                 ' Call Read before accessing the data.
                 reader15 = cmd15.ExecuteReader()
                 If reader15.HasRows Then
@@ -328,13 +328,13 @@ Partial Public Class _Default
             ' jura0 is read here but not written in this method. On first load it restores the
             ' category. On postback, a difference from the current selection clears the session id
             ' named by the URL key.
-            Dim logaaa As String = Session("jura0")
+            Dim storedRegister As String = Session("jura0")
 
             If IsPostBack = False Then
-                If logaaa = "Входящие" Or logaaa = "Исходящие" Or logaaa = "Внутренние" Then DropDownList1.SelectedValue = logaaa
+                If storedRegister = "Входящие" Or storedRegister = "Исходящие" Or storedRegister = "Внутренние" Then DropDownList1.SelectedValue = storedRegister
             Else
-                If logaaa <> DropDownList1.SelectedValue Then
-                    If logaaa = "Входящие" Or logaaa = "Исходящие" Or logaaa = "Внутренние" Then
+                If storedRegister <> DropDownList1.SelectedValue Then
+                    If storedRegister = "Входящие" Or storedRegister = "Исходящие" Or storedRegister = "Внутренние" Then
                         ' Only the key in the current URL is cleared. On a plain Default.aspx URL
                         ' varr3 is empty, so none of the four is reset.
                         If varr3 = "id=" Then Session("nini") = 0
@@ -885,7 +885,7 @@ Partial Public Class _Default
                         Panel5.Visible = True
                         Panel6.Visible = False
 
-                        Dim den2 As String
+                        Dim recipients As String
                         Dim con241 As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
                         Dim cmd241 As SqlCommand
                         Dim reader241 As SqlDataReader
@@ -909,24 +909,24 @@ Partial Public Class _Default
                                     ' pol is joined with the non-blank doppol values. For pol "A",
                                     ' doppol1 "" and doppol2 "B", the result is "A, B", so blank
                                     ' extras add no empty entries or doubled commas.
-                                    den2 = Trim(reader241.GetString(6))
+                                    recipients = Trim(reader241.GetString(6))
                                     If Trim(reader241.GetString(22)) = "" Then
                                     Else
-                                        den2 = den2 & ", " & Trim(reader241.GetString(22))
+                                        recipients = recipients & ", " & Trim(reader241.GetString(22))
                                     End If
                                     If Trim(reader241.GetString(23)) = "" Then
                                     Else
-                                        den2 = den2 & ", " & Trim(reader241.GetString(23))
+                                        recipients = recipients & ", " & Trim(reader241.GetString(23))
                                     End If
                                     If Trim(reader241.GetString(24)) = "" Then
                                     Else
-                                        den2 = den2 & ", " & Trim(reader241.GetString(24))
+                                        recipients = recipients & ", " & Trim(reader241.GetString(24))
                                     End If
                                     If Trim(reader241.GetString(25)) = "" Then
                                     Else
-                                        den2 = den2 & ", " & Trim(reader241.GetString(25))
+                                        recipients = recipients & ", " & Trim(reader241.GetString(25))
                                     End If
-                                    Polis.Text = den2
+                                    Polis.Text = recipients
                                     Nvxpolis.Text = reader241.GetString(7)
                                     Dpolis.Text = reader241.GetString(8)
                                     Otpravis.Text = reader241.GetString(9)
@@ -1550,14 +1550,14 @@ Partial Public Class _Default
                 Response.Redirect("Default.aspx")
             End If
 
-            Dim FILTERSS As String
+            Dim storedFilter As String
             ' The stored filter is applied only on first load. On postback, the user's choice in
             ' DropDownList3 stands.
-            FILTERSS = Session("filter")
+            storedFilter = Session("filter")
             If IsPostBack = False Then
                 ' Only the four known captions are applied, so SelectedValue is never set to a
                 ' value outside this set.
-                If FILTERSS = "Все" Or FILTERSS = "Не исполненные" Or FILTERSS = "На контроле" Or FILTERSS = "Исполненные" Then DropDownList3.SelectedValue = FILTERSS
+                If storedFilter = "Все" Or storedFilter = "Не исполненные" Or storedFilter = "На контроле" Or storedFilter = "Исполненные" Then DropDownList3.SelectedValue = storedFilter
             End If
 
             ' An unset serr compares equal to "" in Visual Basic and counts as no search. Any

@@ -158,7 +158,7 @@ Partial Public Class _Default
     ''' every request, so these three values start as Nothing or False on each postback. Anything
     ''' that must survive between requests has to go through view state or session.
     ''' </summary>
-    Dim jurrooo As String
+    Dim organisationName As String
     Dim ownDocumentsOnly As Boolean
     ''' <summary>
     ''' searchtext holds a value only for the request that sets it. A later button click sees
