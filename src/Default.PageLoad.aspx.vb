@@ -13,11 +13,11 @@ Partial Public Class _Default
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim con, str0, con1, str1, con2, str2 As String
         Dim storedOrganisation As String
-        Dim nomervx As Decimal
-        Dim nomervnarxiss As Decimal
-        Dim nomervneinarx, nomervneinarxis As Decimal
-        Dim nomervarx, nomervarxis As Decimal
-        Dim nomervneinarx2, nomervneinarxiss2 As Decimal
+        Dim fotvxRecord As Decimal
+        Dim fotisRecord As Decimal
+        Dim fotvnuRecord, aisofRecord As Decimal
+        Dim vxprilRecord, avxofRecord As Decimal
+        Dim vnprilRecord, avnofRecord As Decimal
         con = ""
         con1 = ""
         con2 = ""
@@ -646,7 +646,7 @@ Partial Public Class _Default
 
                         ' A file id is checked in two steps. The fotvx row's nnreg gives the
                         ' owning vx record, and that record's pop columns decide access. If no
-                        ' fotvx row matches, nomervx keeps its default 0 and the second query
+                        ' fotvx row matches, fotvxRecord keeps its default 0 and the second query
                         ' looks up nom 0.
                         If varr3 = "if=" Then
 
@@ -662,7 +662,7 @@ Partial Public Class _Default
                                     ' Call Read before accessing data. 
                                     While reader99.Read()
                                         Console.WriteLine(reader99.GetDecimal(0))
-                                        nomervx = reader99.GetDecimal(0)
+                                        fotvxRecord = reader99.GetDecimal(0)
                                     End While
                                 Else
                                     Console.WriteLine("No rows found.")
@@ -671,7 +671,7 @@ Partial Public Class _Default
 
                                 ' Str puts a leading space before a non-negative number: Str(42)
                                 ' gives " 42", and SQL Server reads "nom =  42" as 42.
-                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM vx where nom = " & Str(nomervx) & ";", con99)
+                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM vx where nom = " & Str(fotvxRecord) & ";", con99)
                                 reader99 = cmd99.ExecuteReader()
                                 If reader99.HasRows Then
                                     ' Call Read before accessing data.
@@ -713,14 +713,14 @@ Partial Public Class _Default
                                     ' Call Read before accessing data. 
                                     While reader99.Read()
                                         Console.WriteLine(reader99.GetDecimal(0))
-                                        nomervarx = reader99.GetDecimal(0)
+                                        vxprilRecord = reader99.GetDecimal(0)
                                     End While
                                 Else
                                     Console.WriteLine("No rows found.")
                                 End If
                                 reader99.Close()
 
-                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM vx where nom = " & Str(nomervarx) & ";", con99)
+                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM vx where nom = " & Str(vxprilRecord) & ";", con99)
                                 reader99 = cmd99.ExecuteReader()
                                 If reader99.HasRows Then
                                     ' Call Read before accessing data.
@@ -759,14 +759,14 @@ Partial Public Class _Default
                                     ' Call Read before accessing data. 
                                     While reader99.Read()
                                         Console.WriteLine(reader99.GetDecimal(0))
-                                        nomervarxis = reader99.GetDecimal(0)
+                                        avxofRecord = reader99.GetDecimal(0)
                                     End While
                                 Else
                                     Console.WriteLine("No rows found.")
                                 End If
                                 reader99.Close()
 
-                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM vx where nom = " & Str(nomervarxis) & ";", con99)
+                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM vx where nom = " & Str(avxofRecord) & ";", con99)
                                 reader99 = cmd99.ExecuteReader()
                                 If reader99.HasRows Then
                                     ' Call Read before accessing data.
@@ -1053,14 +1053,14 @@ Partial Public Class _Default
                                     ' Call Read before accessing data. 
                                     While reader99.Read()
                                         Console.WriteLine(reader99.GetDecimal(0))
-                                        nomervnarxiss = reader99.GetDecimal(0)
+                                        fotisRecord = reader99.GetDecimal(0)
                                     End While
                                 Else
                                     Console.WriteLine("No rows found.")
                                 End If
                                 reader99.Close()
 
-                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM [is] where nomis = " & Str(nomervnarxiss) & ";", con99)
+                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM [is] where nomis = " & Str(fotisRecord) & ";", con99)
                                 reader99 = cmd99.ExecuteReader()
                                 If reader99.HasRows Then
                                     ' Call Read before accessing data.
@@ -1084,7 +1084,7 @@ Partial Public Class _Default
                         End If
 
                         ' aisof.nnreg gives the owning [is] record. An unmatched id leaves
-                        ' nomervneinarxis at 0.
+                        ' aisofRecord at 0.
                         If varr3 = "ig=" Then
 
                             Dim con99 As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
@@ -1099,14 +1099,14 @@ Partial Public Class _Default
                                     ' Call Read before accessing data. 
                                     While reader99.Read()
                                         Console.WriteLine(reader99.GetDecimal(0))
-                                        nomervneinarxis = reader99.GetDecimal(0)
+                                        aisofRecord = reader99.GetDecimal(0)
                                     End While
                                 Else
                                     Console.WriteLine("No rows found.")
                                 End If
                                 reader99.Close()
 
-                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM [is] where nomis = " & Str(nomervneinarxis) & ";", con99)
+                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM [is] where nomis = " & Str(aisofRecord) & ";", con99)
                                 reader99 = cmd99.ExecuteReader()
                                 If reader99.HasRows Then
                                     ' Call Read before accessing data.
@@ -1412,14 +1412,14 @@ Partial Public Class _Default
                                     ' Call Read before accessing data. 
                                     While reader99.Read()
                                         Console.WriteLine(reader99.GetDecimal(0))
-                                        nomervneinarx = reader99.GetDecimal(0)
+                                        fotvnuRecord = reader99.GetDecimal(0)
                                     End While
                                 Else
                                     Console.WriteLine("No rows found.")
                                 End If
                                 reader99.Close()
 
-                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM vnu where nomis = " & Str(nomervneinarx) & ";", con99)
+                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM vnu where nomis = " & Str(fotvnuRecord) & ";", con99)
                                 reader99 = cmd99.ExecuteReader()
                                 If reader99.HasRows Then
                                     ' Call Read before accessing data.
@@ -1458,14 +1458,14 @@ Partial Public Class _Default
                                     ' Call Read before accessing data. 
                                     While reader99.Read()
                                         Console.WriteLine(reader99.GetDecimal(0))
-                                        nomervneinarx2 = reader99.GetDecimal(0)
+                                        vnprilRecord = reader99.GetDecimal(0)
                                     End While
                                 Else
                                     Console.WriteLine("No rows found.")
                                 End If
                                 reader99.Close()
 
-                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM vnu where nomis = " & Str(nomervneinarx2) & ";", con99)
+                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM vnu where nomis = " & Str(vnprilRecord) & ";", con99)
 
                                 reader99 = cmd99.ExecuteReader()
                                 If reader99.HasRows Then
@@ -1505,14 +1505,14 @@ Partial Public Class _Default
                                     ' Call Read before accessing data. 
                                     While reader99.Read()
                                         Console.WriteLine(reader99.GetDecimal(0))
-                                        nomervneinarxiss2 = reader99.GetDecimal(0)
+                                        avnofRecord = reader99.GetDecimal(0)
                                     End While
                                 Else
                                     Console.WriteLine("No rows found.")
                                 End If
                                 reader99.Close()
 
-                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM vnu where nomis = " & Str(nomervneinarxiss2) & ";", con99)
+                                cmd99 = New SqlCommand("SELECT pop1, pop2, pop3, pop4, pop5 FROM vnu where nomis = " & Str(avnofRecord) & ";", con99)
 
                                 reader99 = cmd99.ExecuteReader()
                                 If reader99.HasRows Then
