@@ -20,7 +20,7 @@ Partial Public Class _Default
         Session("pepe") = 0
         Session("serr") = ""
         Session("sese") = ""
-        Session("dese") = 1
+        Session("dese") = SortDirection.Descending
 
         Dim bas As Decimal
         Dim parentKey As String

@@ -31,7 +31,7 @@ Partial Public Class _Default
             GridView3.Visible = True
         End If
         Session("sese") = ""
-        Session("dese") = 1
+        Session("dese") = SortDirection.Descending
         Session("serr") = ""
         Panel3.Visible = True
         Panel4.Visible = False

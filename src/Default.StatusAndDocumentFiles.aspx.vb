@@ -96,7 +96,7 @@ Partial Public Class _Default
 
             ' The four status checks are independent Ifs. A value matching none of them leaves
             ' every SelectCommand as it was, and the grids still rebind with it.
-            If DropDownList3.SelectedValue = "Все" = True Then
+            If DropDownList3.SelectedValue = "Все" Then
 
                 ' bol False shows every row whose org equals @bassa, with no pop check.
                 If bol = False Then
@@ -118,7 +118,7 @@ Partial Public Class _Default
 
             End If
 
-            If DropDownList3.SelectedValue = "Не исполненные" = True Then
+            If DropDownList3.SelectedValue = "Не исполненные" Then
                 If bol = False Then
                     ' Rows whose dsnk0 is NULL match neither this filter nor the <> '' filter used
                     ' for done items, because a comparison with NULL is never true. The same holds
@@ -137,7 +137,7 @@ Partial Public Class _Default
 
             End If
 
-            If DropDownList3.SelectedValue = "На контроле" = True Then
+            If DropDownList3.SelectedValue = "На контроле" Then
                 If bol = False Then
                     SqlDataSource1.SelectCommand = "SELECT *, CAST(datt0 AS date) AS datt, CAST(dkk0 AS date) AS dkk, CAST((case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then nmestonah else '' end) AS INT) AS nmm FROM [vx] WHERE [ktr]=1 and [org]= @bassa ORDER BY nom DESC"
                     SqlDataSource2.SelectCommand = "SELECT *, CAST(datt0 AS date) AS datt, CAST(dsk0 AS date) AS dsk, CAST((case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then nmestonah else '' end) AS INT) AS nmm FROM [is] WHERE [kon]=1 and [org]= @bassa ORDER BY nomis DESC"
@@ -149,7 +149,7 @@ Partial Public Class _Default
                 End If
             End If
 
-            If DropDownList3.SelectedValue = "Исполненные" = True Then
+            If DropDownList3.SelectedValue = "Исполненные" Then
                 If bol = False Then
                     SqlDataSource1.SelectCommand = "SELECT *, CAST(datt0 AS date) AS datt, CAST(dkk0 AS date) AS dkk, CAST((case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then nmestonah else '' end) AS INT) AS nmm FROM [vx] WHERE [dsnk0]<>'' and [org]= @bassa ORDER BY nom DESC"
                     SqlDataSource2.SelectCommand = "SELECT *, CAST(datt0 AS date) AS datt, CAST(dsk0 AS date) AS dsk, CAST((case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then nmestonah else '' end) AS INT) AS nmm FROM [is] WHERE [datisp0]<>'' and [org]= @bassa ORDER BY nomis DESC"
